@@ -1,0 +1,2 @@
+CREATE TABLE user_table ([user] TEXT PRIMARY KEY, pass TEXT);
+CREATE TABLE smtp_mail (mess_id INTEGER PRIMARY KEY AUTOINCREMENT, user_name TEXT, mail_data TEXT, delete_flg BOOLEAN NOT NULL DEFAULT FALSE);
