@@ -531,14 +531,14 @@ Public Class frmPopServer
         For no = 0 To _ThreadNumber - 1
 
             ' データ受信を管理するシグナルの生成
-            MREventReceiveList.Add(MREventReceive)
+            MREventReceiveList.Add(New ManualResetEvent(False))
 
             ReDim Preserve ReceiveThread(no + 1)
             ReDim Preserve ThreadUserCount(no + 1)
             ThreadUserCount(no) = 0
 
             ReceiveThread(no) = New Thread(AddressOf Receive)
-            ReceiveThread(no).Start()
+            ReceiveThread(no).Start(no)
         Next no
 
         ' クライアントのソケット接続待ちスレッド
@@ -639,9 +639,9 @@ Public Class frmPopServer
     End Sub
 
     ' クライアントからのデータ受信
-    Private Sub Receive()
+    Private Sub Receive(ByVal no As Object)
 
-        MREventReceive = MREventReceiveList.Item(MREventReceiveList.Count - 1)
+        Dim MREventReceive As ManualResetEvent = MREventReceiveList.Item(no)
 
 
         While (True)

@@ -85,4 +85,17 @@ Public Class FormTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub EachReceiveThreadServesItsOwnClients()
+        Using f As New RunningForm
+            f.Start(11005, threads:="2")
+            Dim logins(,) As String = {{"alice", "secret", "+OK 2 24"}, {"bob", "pw2", "+OK 1 16"}, {"alice", "secret", "+OK 2 24"}}
+            For i As Integer = 0 To 2
+                Dim c As New PopClient(11005)
+                c.Login(logins(i, 0), logins(i, 1))
+                Assert.Equal(logins(i, 2) + vbCrLf, c.Ask("STAT"))
+            Next
+        End Using
+    End Sub
+
 End Class
