@@ -241,7 +241,7 @@ Public Class frmPopServer
         state.sb.Remove(0, state.sb.Length)
         state.send_buffer = state.send_buffer + content + param_state + vbCrLf
 
-        If POP3StatusNo(ClNo) < 1 Then
+        If contentcmd <> "QUIT" Then
             ' もう一度クライアントからのアクセスを待ち受ける
             sHandler.BeginReceive(state.buffer, 0, 1024, SocketFlags.None, AddressOf CallbackReceive, state)
         End If
@@ -805,6 +805,7 @@ Public Class frmPopServer
         For ti = uIndex + 1 To ClientAccesses.Count - 1
             Thread_ClientAccesses(ti) = Thread_ClientAccesses(ti + 1)      ' ClientAccesses削除のため書き換え
             Time_ClientAccesses(ti) = Time_ClientAccesses(ti + 1)
+            POP3StatusNo(ti) = POP3StatusNo(ti + 1)
         Next ti
         SetAuthenticated(CType(ClientAccesses.Item(uIndex), Socket), False)
         ClientAccesses.RemoveAt(uIndex)

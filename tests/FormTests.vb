@@ -86,6 +86,23 @@ Public Class FormTests
     End Sub
 
     <Fact>
+    Public Sub OthersAreServedAfterOneQuits()
+        Using f As New RunningForm
+            f.Start(11004)
+            Dim alice As New PopClient(11004)
+            alice.Login("alice", "secret")
+            Dim bob As New PopClient(11004)
+            bob.Login("bob", "pw2")
+            Assert.Equal(Ok, alice.Ask("QUIT"))
+            Assert.Equal("+OK 1 16" + vbCrLf, bob.Ask("STAT"))
+            Assert.Equal("+OK 1 message (16)" + vbCrLf + "1 16" + vbCrLf + "." + vbCrLf, bob.Ask("LIST", True))
+            Assert.Equal(Ok + "1 3" + vbCrLf + "." + vbCrLf, bob.Ask("UIDL", True))
+            Assert.Equal(Ok, bob.Ask("QUIT"))
+            Call New PopClient(11004).Login("alice", "secret")
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EachReceiveThreadServesItsOwnClients()
         Using f As New RunningForm
             f.Start(11005, threads:="2")
