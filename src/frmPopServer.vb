@@ -129,12 +129,14 @@ Public Class frmPopServer
         _OutputData("■受信したデータ：" + content)
 
         'クライアント
-        For i As Integer = 0 To ClientAccesses.Count - 1
-            If ClientAccesses.Item(i) Is sHandler Then
-                ClNo = i + 1
-                Exit For
-            End If
-        Next
+        SyncLock ClientAccesses
+            For i As Integer = 0 To ClientAccesses.Count - 1
+                If ClientAccesses.Item(i) Is sHandler Then
+                    ClNo = i + 1
+                    Exit For
+                End If
+            Next
+        End SyncLock
 
         Dim contentcmd As String = Mid(content, 1, 4)
         Dim user As String
@@ -150,6 +152,7 @@ Public Class frmPopServer
             Case "USER"
                 user = Mid(content, 6, InStr(content, vbCrLf) - 6)
                 SetAuthenticated(sHandler, False)
+                state.send_buffer = ""        ' PASSは最後のUSERで調べる
                 If GetUSER(user, "") = True Then
                     param_state = "+OK"
                 Else
@@ -211,7 +214,11 @@ Public Class frmPopServer
                 Dim mail_id As Integer
                 mail_id = CInt(Mid(content, 6, InStr(content, vbCrLf) - 6))
 
-                param_state = "+OK" + vbCrLf + GetRETR(user, mail_id)
+                Try
+                    param_state = "+OK" + vbCrLf + GetRETR(user, mail_id)
+                Catch ex As IndexOutOfRangeException
+                    param_state = "-ERR"
+                End Try
             Case "DELE"
                 If Not IsAuthenticated(sHandler) Then
                     param_state = "-ERR"
@@ -220,8 +227,12 @@ Public Class frmPopServer
                 Dim mail_id As Integer
                 mail_id = CInt(Mid(content, 6, InStr(content, vbCrLf) - 6))
 
-                SetDELE(user, mail_id)
-                param_state = "+OK message " + CStr(mail_id) + " has been deleted."
+                Try
+                    SetDELE(user, mail_id)
+                    param_state = "+OK message " + CStr(mail_id) + " has been deleted."
+                Catch ex As IndexOutOfRangeException
+                    param_state = "-ERR"
+                End Try
             Case "QUIT"
                 param_state = "+OK"
                 POP3StatusNo(ClNo) = 1
@@ -384,9 +395,11 @@ Public Class frmPopServer
         DS = New DataSet
         DataAdapter.Fill(DS, "MailDataTable")
         DT = DS.Tables("MailDataTable")
-        GetRETR = DT.Rows(mail_id - 1).Item("mail_data") & vbCrLf & "."
-
-        Connection.Close()
+        Try
+            GetRETR = DT.Rows(mail_id - 1).Item("mail_data") & vbCrLf & "."
+        Finally
+            Connection.Close()
+        End Try
 
     End Function
 
@@ -413,16 +426,18 @@ Public Class frmPopServer
         DS = New DataSet
         DataAdapter.Fill(DS, "MailDataTable")
         DT = DS.Tables("MailDataTable")
-        Dim mess_id As Integer = DT.Rows(mail_id - 1).Item("mess_id")
+        Try
+            Dim mess_id As Integer = DT.Rows(mail_id - 1).Item("mess_id")
 
-        sql = "UPDATE smtp_mail SET delete_flg=true WHERE "
-        sql = sql + "mess_id=" + CStr(mess_id)
+            sql = "UPDATE smtp_mail SET delete_flg=true WHERE "
+            sql = sql + "mess_id=" + CStr(mess_id)
 
-        Command.Parameters.Clear()
-        Command.CommandText = sql
-        Command.ExecuteNonQuery()
-
-        Connection.Close()
+            Command.Parameters.Clear()
+            Command.CommandText = sql
+            Command.ExecuteNonQuery()
+        Finally
+            Connection.Close()
+        End Try
 
     End Sub
 
@@ -455,7 +470,7 @@ Public Class frmPopServer
 
         'EXEのパスを取得(最後に\を付加しておく)
         execpath = Reflection.Assembly.GetExecutingAssembly.Location
-        result = Strings.Left(execpath, Len(execpath) - 14)
+        result = Strings.Left(execpath, Len(execpath) - Len(Path.GetFileName(execpath)))
 
         GetPathName = result
 
@@ -498,15 +513,17 @@ Public Class frmPopServer
 
         'クライアントがいなくなったのでSocketを閉じる
         Dim ClNo As Integer = -1
-        For i As Integer = 0 To ClientAccesses.Count - 1
-            If ClientAccesses.Item(i) Is SocketHandler Then
-                ClNo = i + 1
-                Exit For
+        SyncLock ClientAccesses
+            For i As Integer = 0 To ClientAccesses.Count - 1
+                If ClientAccesses.Item(i) Is SocketHandler Then
+                    ClNo = i + 1
+                    Exit For
+                End If
+            Next
+            If ClNo > 0 AndAlso POP3StatusNo(ClNo) = 1 Then     ' 受信側で切断済みならリストにない
+                _DisconnectionUser(SocketHandler)
             End If
-        Next
-        If POP3StatusNo(ClNo) = 1 Then
-            _DisconnectionUser(SocketHandler)
-        End If
+        End SyncLock
 
     End Sub
 
@@ -600,30 +617,32 @@ Public Class frmPopServer
         MREventAccept.Set()          ' ACCEPTの一時停止を発信
 
         ' クライアントのソケットのコレクションにソケットを追加
-        ClientAccesses.Add(SocketHandler)
+        SyncLock ClientAccesses
+            ClientAccesses.Add(SocketHandler)
 
-        ' 使用している数が最小のThreadNo.を求める
-        Dim cnt As Integer = ThreadUserCount(0)
-        ClientNo = 0
-        For i = 1 To _ThreadNumber - 1
-            If cnt > ThreadUserCount(i) Then
-                cnt = ThreadUserCount(i)
-                ClientNo = i
-            End If
-        Next i
+            ' 使用している数が最小のThreadNo.を求める
+            Dim cnt As Integer = ThreadUserCount(0)
+            ClientNo = 0
+            For i = 1 To _ThreadNumber - 1
+                If cnt > ThreadUserCount(i) Then
+                    cnt = ThreadUserCount(i)
+                    ClientNo = i
+                End If
+            Next i
 
-        ClientNo = ClientNo
+            ClientNo = ClientNo
 
-        ReDim Preserve Thread_ClientAccesses(ClientAccesses.Count)
-        Thread_ClientAccesses(ClientAccesses.Count) = ClientNo     ' クライアントのスレッドNo.を追加
-        ThreadUserCount(ClientNo) += 1                             ' Thread毎に割り当てられている数
+            ReDim Preserve Thread_ClientAccesses(ClientAccesses.Count)
+            Thread_ClientAccesses(ClientAccesses.Count) = ClientNo     ' クライアントのスレッドNo.を追加
+            ThreadUserCount(ClientNo) += 1                             ' Thread毎に割り当てられている数
 
-        'タイムアウトチェック
-        ReDim Preserve Time_ClientAccesses(ClientAccesses.Count)
-        Time_ClientAccesses(ClientAccesses.Count) = Date.Now
+            'タイムアウトチェック
+            ReDim Preserve Time_ClientAccesses(ClientAccesses.Count)
+            Time_ClientAccesses(ClientAccesses.Count) = Date.Now
 
-        'サーバーへの接続表示処理を行う
-        AppCallbackAccept(SocketHandler)
+            'サーバーへの接続表示処理を行う
+            AppCallbackAccept(SocketHandler)
+        End SyncLock
 
 
         ' クライアント読み込み待ち状態に遷移(ONのとき読み込む))
@@ -688,6 +707,9 @@ Public Class frmPopServer
             'タイムアウトチェック
             If _TimeOutCheckType <> "NoCheck" Then TimeSet(SocketHandler)
 
+        ElseIf ClientAccesses.Contains(SocketHandler) Then
+            ' クライアントが切断した
+            _DisconnectionUser(SocketHandler)
         End If
 
     End Sub
@@ -702,15 +724,17 @@ Public Class frmPopServer
         Catch sendExc As Exception
             Dim Ccnt As Integer
 
-            For Ccnt = 0 To ClientAccesses.Count - 1
-                If ClientAccesses.Item(Ccnt) Is SocketHandler Then
+            SyncLock ClientAccesses
+                For Ccnt = 0 To ClientAccesses.Count - 1
+                    If ClientAccesses.Item(Ccnt) Is SocketHandler Then
 
-                    ' ユーザーがサーバーを切断する処理
-                    RemoveUser(Ccnt)
+                        ' ユーザーがサーバーを切断する処理
+                        RemoveUser(Ccnt)
 
-                    Exit For
-                End If
-            Next
+                        Exit For
+                    End If
+                Next
+            End SyncLock
 
         End Try
 
@@ -749,7 +773,12 @@ Public Class frmPopServer
     ' データ送信時（Send実行後）の処理
     Private Sub CallbackSend(ByVal ar As IAsyncResult)
 
-        Dim bytesSent As Integer = ar.AsyncState.EndSend(ar)
+        Try
+            Dim bytesSent As Integer = ar.AsyncState.EndSend(ar)
+        Catch ex As Exception
+            ' 相手が切断済み（受信側で切断処理を行う）
+            Exit Sub
+        End Try
 
         'タイムアウトチェック
         If _TimeOutCheckType <> "NoCheck" Then TimeSet(ar.AsyncState)
@@ -763,12 +792,14 @@ Public Class frmPopServer
     Private Sub TimeSet(ByVal SocketHandler As Socket)
         Dim Ccnt As Integer
 
-        For Ccnt = 0 To ClientAccesses.Count - 1
-            If ClientAccesses.Item(Ccnt) Is SocketHandler Then
-                Time_ClientAccesses(Ccnt + 1) = Now
-                Exit For
-            End If
-        Next
+        SyncLock ClientAccesses
+            For Ccnt = 0 To ClientAccesses.Count - 1
+                If ClientAccesses.Item(Ccnt) Is SocketHandler Then
+                    Time_ClientAccesses(Ccnt + 1) = Now
+                    Exit For
+                End If
+            Next
+        End SyncLock
 
     End Sub
 
@@ -778,21 +809,27 @@ Public Class frmPopServer
         Dim Ccnt As Integer
 
         ' 切断を行ったユーザーを見つける
-        For Ccnt = 0 To ClientAccesses.Count - 1
-            If ClientAccesses.Item(Ccnt) Is SocketHandler Then
+        SyncLock ClientAccesses
+            For Ccnt = 0 To ClientAccesses.Count - 1
+                If ClientAccesses.Item(Ccnt) Is SocketHandler Then
 
-                ' ユーザーがサーバーを切断する処理
-                RemoveUser(Ccnt)
+                    ' ユーザーがサーバーを切断する処理
+                    RemoveUser(Ccnt)
 
-                Exit For
-            End If
-        Next
+                    Exit For
+                End If
+            Next
+        End SyncLock
 
         ' 切断を行ったユーザーが初めはリストにない場合を考える
         AppDisconnectionUser(SocketHandler)
 
         ' ソケット通信が最後まで行われてないので１度で切れない場合もある
-        SocketHandler.Shutdown(SocketShutdown.Both)
+        Try
+            SocketHandler.Shutdown(SocketShutdown.Both)
+        Catch ex As SocketException
+            ' 相手から切断済み(リセット)
+        End Try
         SocketHandler.Close()
 
     End Sub
@@ -801,14 +838,16 @@ Public Class frmPopServer
 
         Dim ti As Integer
 
-        ThreadUserCount(Thread_ClientAccesses(uIndex + 1)) -= 1
-        For ti = uIndex + 1 To ClientAccesses.Count - 1
-            Thread_ClientAccesses(ti) = Thread_ClientAccesses(ti + 1)      ' ClientAccesses削除のため書き換え
-            Time_ClientAccesses(ti) = Time_ClientAccesses(ti + 1)
-            POP3StatusNo(ti) = POP3StatusNo(ti + 1)
-        Next ti
-        SetAuthenticated(CType(ClientAccesses.Item(uIndex), Socket), False)
-        ClientAccesses.RemoveAt(uIndex)
+        SyncLock ClientAccesses
+            ThreadUserCount(Thread_ClientAccesses(uIndex + 1)) -= 1
+            For ti = uIndex + 1 To ClientAccesses.Count - 1
+                Thread_ClientAccesses(ti) = Thread_ClientAccesses(ti + 1)      ' ClientAccesses削除のため書き換え
+                Time_ClientAccesses(ti) = Time_ClientAccesses(ti + 1)
+                POP3StatusNo(ti) = POP3StatusNo(ti + 1)
+            Next ti
+            SetAuthenticated(CType(ClientAccesses.Item(uIndex), Socket), False)
+            ClientAccesses.RemoveAt(uIndex)
+        End SyncLock
     End Sub
 
     'フォームクロース時のThread終了処理

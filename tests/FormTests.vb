@@ -62,7 +62,7 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Public Sub WrongLoginsAndCommandsBeforeLoginAnswerErr()
+    Public Sub WrongLoginsCommandsBeforeLoginAndMessageNumbersAnswerErr()
         Using f As New RunningForm
             f.Start(11002)
             Dim c As New PopClient(11002)
@@ -73,6 +73,10 @@ Public Class FormTests
             Assert.Equal(Err, c.Ask("PASS "))
             Assert.Equal(Err, c.Ask("STAT"))
             Assert.Equal(Err, c.Ask("USER nobody"))
+            c.Login("alice", "secret")
+            Assert.Equal(Err, c.Ask("RETR 3"))
+            Assert.Equal(Err, c.Ask("DELE 3"))
+            Assert.Equal("+OK 2 24" + vbCrLf, c.Ask("STAT"))
         End Using
     End Sub
 
@@ -99,6 +103,17 @@ Public Class FormTests
             Assert.Equal(Ok + "1 3" + vbCrLf + "." + vbCrLf, bob.Ask("UIDL", True))
             Assert.Equal(Ok, bob.Ask("QUIT"))
             Call New PopClient(11004).Login("alice", "secret")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClientThatLeavesWithoutQuitIsClosed()
+        Using f As New RunningForm
+            f.Start(11006)
+            Dim c As New PopClient(11006)
+            c.Login("alice", "secret")
+            c.Client.Client.Shutdown(SocketShutdown.Send)
+            Assert.Equal("", c.Answer(False))
         End Using
     End Sub
 

@@ -48,20 +48,20 @@ End Class
 
 ' A mail client's side of a POP3 connection
 Friend Class PopClient
+    Public ReadOnly Client As TcpClient
     Private ReadOnly Stream As NetworkStream
     Public ReadOnly Greeting As String
 
     Public Sub New(ByVal port As Integer)
-        Dim client As TcpClient = Nothing
         For tries As Integer = 1 To 50
             Try
-                client = New TcpClient("127.0.0.1", port)
+                Client = New TcpClient("127.0.0.1", port)
                 Exit For
             Catch ex As SocketException
                 Thread.Sleep(100)
             End Try
         Next
-        Stream = client.GetStream()
+        Stream = Client.GetStream()
         Stream.ReadTimeout = 10000
         Greeting = Answer(False)
     End Sub
