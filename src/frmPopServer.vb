@@ -598,7 +598,7 @@ Public Class frmPopServer
         Dim i As Integer
 
         AcceptCount = AcceptCount + 1
-        Dim ClientNo As Integer = AcceptCount Mod _ThreadNumber
+        Dim ThreadNo As Integer = AcceptCount Mod _ThreadNumber
 
         MREventUser.Reset()
 
@@ -622,19 +622,17 @@ Public Class frmPopServer
 
             ' 使用している数が最小のThreadNo.を求める
             Dim cnt As Integer = ThreadUserCount(0)
-            ClientNo = 0
+            ThreadNo = 0
             For i = 1 To _ThreadNumber - 1
                 If cnt > ThreadUserCount(i) Then
                     cnt = ThreadUserCount(i)
-                    ClientNo = i
+                    ThreadNo = i
                 End If
             Next i
 
-            ClientNo = ClientNo
-
             ReDim Preserve Thread_ClientAccesses(ClientAccesses.Count)
-            Thread_ClientAccesses(ClientAccesses.Count) = ClientNo     ' クライアントのスレッドNo.を追加
-            ThreadUserCount(ClientNo) += 1                             ' Thread毎に割り当てられている数
+            Thread_ClientAccesses(ClientAccesses.Count) = ThreadNo     ' クライアントのスレッドNo.を追加
+            ThreadUserCount(ThreadNo) += 1                             ' Thread毎に割り当てられている数
 
             'タイムアウトチェック
             ReDim Preserve Time_ClientAccesses(ClientAccesses.Count)
@@ -646,7 +644,7 @@ Public Class frmPopServer
 
 
         ' クライアント読み込み待ち状態に遷移(ONのとき読み込む))
-        MREventReceive = MREventReceiveList.Item(ClientNo)
+        MREventReceive = MREventReceiveList.Item(ThreadNo)
 
         ' ソケットをスレッド間で共有化するため排他処理
         SyncLock FSocketHandler
@@ -666,15 +664,15 @@ Public Class frmPopServer
         While (True)
             MREventReceive.WaitOne()    'WaitOne:指定されたハンドルが受信されるまで現在のスレッドがブロック
             ' バッファの初期化
-            Dim SocketHandler As New StateObject
-            SocketHandler.buffer = New Byte(_buffer_size) {}
-            SocketHandler.workSocket = FSocketHandler
+            Dim state As New StateObject
+            state.buffer = New Byte(_buffer_size) {}
+            state.workSocket = FSocketHandler
 
             ' 別スレッドでFSocketHandlerを使うためのシグナルを送る
             MREventSocket.Set()
 
             ' クライアントからのアクセスを待ち受ける
-            FSocketHandler.BeginReceive(SocketHandler.buffer, 0, _buffer_size, 0, AddressOf CallbackReceive, SocketHandler)
+            FSocketHandler.BeginReceive(state.buffer, 0, _buffer_size, 0, AddressOf CallbackReceive, state)
 
             ' データを受信を中断する
             MREventReceive.Reset()
@@ -689,8 +687,8 @@ Public Class frmPopServer
     Private Sub CallbackReceive(ByVal ar As IAsyncResult)
 
         ' クライアントから送られてきたら読み込む 
-        Dim ep As StateObject = ar.AsyncState
-        Dim SocketHandler As Socket = ep.workSocket
+        Dim state As StateObject = ar.AsyncState
+        Dim SocketHandler As Socket = state.workSocket
 
         Dim bytesRead As Integer
         Try
@@ -702,7 +700,7 @@ Public Class frmPopServer
         If bytesRead > 0 Then
 
             ' 文字列再現
-            AppCallbackReceive(ep, bytesRead)
+            AppCallbackReceive(state, bytesRead)
 
             'タイムアウトチェック
             If _TimeOutCheckType <> "NoCheck" Then TimeSet(SocketHandler)
