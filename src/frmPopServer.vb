@@ -254,7 +254,7 @@ Public Class frmPopServer
 
         If contentcmd <> "QUIT" Then
             ' もう一度クライアントからのアクセスを待ち受ける
-            sHandler.BeginReceive(state.buffer, 0, 1024, SocketFlags.None, AddressOf CallbackReceive, state)
+            sHandler.BeginReceive(state.buffer, 0, _buffer_size, SocketFlags.None, AddressOf CallbackReceive, state)
         End If
     End Sub
 
@@ -672,7 +672,7 @@ Public Class frmPopServer
             MREventSocket.Set()
 
             ' クライアントからのアクセスを待ち受ける
-            FSocketHandler.BeginReceive(state.buffer, 0, _buffer_size, 0, AddressOf CallbackReceive, state)
+            FSocketHandler.BeginReceive(state.buffer, 0, _buffer_size, SocketFlags.None, AddressOf CallbackReceive, state)
 
             ' データを受信を中断する
             MREventReceive.Reset()
