@@ -772,7 +772,7 @@ Public Class frmPopServer
     Private Sub CallbackSend(ByVal ar As IAsyncResult)
 
         Try
-            Dim bytesSent As Integer = ar.AsyncState.EndSend(ar)
+            ar.AsyncState.EndSend(ar)
         Catch ex As Exception
             ' 相手が切断済み（受信側で切断処理を行う）
             Exit Sub
