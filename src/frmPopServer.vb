@@ -744,8 +744,8 @@ Public Class frmPopServer
         Dim Ccnt As Integer
         Dim ts As Socket
 
-        Dim ErrorDiscunnectClientNumber() As Integer   'クライアントからの切断処理で切断が確認されていないクライアントのリストNo.
-        ReDim ErrorDiscunnectClientNumber(0)
+        Dim ErrorDisconnectClientNumber() As Integer   'クライアントからの切断処理で切断が確認されていないクライアントのリストNo.
+        ReDim ErrorDisconnectClientNumber(0)
 
         ' 現在接続されているクライアントを順番に調べていく
         For Ccnt = 0 To ClientAccesses.Count - 1
@@ -755,15 +755,15 @@ Public Class frmPopServer
                 ts.BeginSend(byteData, 0, byteData.Length, SocketFlags.None, AddressOf CallbackSend, ts)
             Catch sendExc As Exception
                 'クライアントからの切断処理で切断が確認されていないクライアントのリストを作成
-                ReDim Preserve ErrorDiscunnectClientNumber(UBound(ErrorDiscunnectClientNumber) + 1)
-                ErrorDiscunnectClientNumber(UBound(ErrorDiscunnectClientNumber)) = Ccnt
+                ReDim Preserve ErrorDisconnectClientNumber(UBound(ErrorDisconnectClientNumber) + 1)
+                ErrorDisconnectClientNumber(UBound(ErrorDisconnectClientNumber)) = Ccnt
 
             End Try
         Next
         'クライアントからの切断処理で切断が確認されていないクライアントを切断する
-        If UBound(ErrorDiscunnectClientNumber) > 0 Then
-            For Ccnt = UBound(ErrorDiscunnectClientNumber) To 1 Step -1
-                RemoveUser(ErrorDiscunnectClientNumber(Ccnt))
+        If UBound(ErrorDisconnectClientNumber) > 0 Then
+            For Ccnt = UBound(ErrorDisconnectClientNumber) To 1 Step -1
+                RemoveUser(ErrorDisconnectClientNumber(Ccnt))
             Next Ccnt
         End If
 
