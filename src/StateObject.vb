@@ -9,5 +9,5 @@ Public Class StateObject
     ''' </summary>
     Public buffer As Byte()
     Public sb As New StringBuilder
-    Public send_buffer As String
+    Public history As String
 End Class

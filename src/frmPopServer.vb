@@ -142,9 +142,9 @@ Public Class frmPopServer
         Dim user As String
         Dim pass As String
         If contentcmd <> "USER" Then
-            Dim p As Integer = InStr(state.send_buffer, "USER")
+            Dim p As Integer = InStr(state.history, "USER")
             If p > 0 Then
-                user = Mid(state.send_buffer, p + 5, InStr(p, state.send_buffer, vbCrLf) - p - 5)
+                user = Mid(state.history, p + 5, InStr(p, state.history, vbCrLf) - p - 5)
             End If
         End If
 
@@ -152,7 +152,7 @@ Public Class frmPopServer
             Case "USER"
                 user = Mid(content, 6, InStr(content, vbCrLf) - 6)
                 SetAuthenticated(sHandler, False)
-                state.send_buffer = ""        ' PASSは最後のUSERで調べる
+                state.history = ""        ' PASSは最後のUSERで調べる
                 If GetUSER(user, "") = True Then
                     param_state = "+OK"
                 Else
@@ -185,10 +185,10 @@ Public Class frmPopServer
                     param_state = "-ERR"
                     Exit Select
                 End If
-                Dim p As Integer = InStr(state.send_buffer, "STAT")
+                Dim p As Integer = InStr(state.history, "STAT")
                 If p > 0 Then
-                    Dim p1 As Integer = InStr(p, state.send_buffer, "+OK")
-                    pass = Mid(state.send_buffer, p1 + 4, InStr(p1, state.send_buffer, vbCrLf) - p1 - 4)
+                    Dim p1 As Integer = InStr(p, state.history, "+OK")
+                    pass = Mid(state.history, p1 + 4, InStr(p1, state.history, vbCrLf) - p1 - 4)
                     p = InStr(pass, " ")
                     pass = Mid(pass, 1, p) + "message (" + Mid(pass, p + 1) + ")"
                     param_state = "+OK " + pass + vbCrLf
@@ -250,7 +250,7 @@ Public Class frmPopServer
 
         ' 文字列の初期化
         state.sb.Remove(0, state.sb.Length)
-        state.send_buffer = state.send_buffer + content + param_state + vbCrLf
+        state.history = state.history + content + param_state + vbCrLf
 
         If contentcmd <> "QUIT" Then
             ' もう一度クライアントからのアクセスを待ち受ける
