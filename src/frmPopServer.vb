@@ -540,7 +540,7 @@ Public Class frmPopServer
 
         Dim no As Integer
 
-        ' Intervalは射程内であればよいが作動時に再設定す
+        ' Intervalは範囲内であればよいが作動時に再設定する
         Timer1.Interval = _TimeOutCheckInterval
 
         ' ソケット待ち受けスレッドの生成
